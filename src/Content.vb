@@ -68,6 +68,16 @@ Public Class Content
 		End Set
 	End Property
 
+	''' <summary>
+	''' Lets a caller index the record directly, as objContent("GUID"), with the same case rules as
+	''' Fields.
+	''' </summary>
+	Default Public ReadOnly Property Item(ByVal strFieldName As String) As ContentRecord
+		Get
+			Return Fields(strFieldName)
+		End Get
+	End Property
+
 	Public Property SupplierNum() As String
 		Get
 			Return strSupplier

@@ -378,7 +378,7 @@ ErrProc:
         ' If there is no Admin info on the DB, then this value
         '   will be empty and then we will load from the config file.
         If FieldValue(tblSuppliers.Rows(0)("AuthAdminValue")) <> "" Then _
-            objUserVal.SupplierName = UCase(FieldValue(tblSuppliers.Rows(0)("AuthAdminValue")))
+            objUserVal.AdminValue = UCase(FieldValue(tblSuppliers.Rows(0)("AuthAdminValue")))
 
 
         boolUserValid = objUserVal.CheckForUser(strUserName, strPassword, boolAdminOnly)

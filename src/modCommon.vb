@@ -10,6 +10,8 @@ Module modCommon
         ' ending in a separator.
         AppPath = Replace(AppDomain.CurrentDomain.SetupInformation.ApplicationBase, _
                             "/", "\")
+        ' A host may set ApplicationBase without the closing separator.
+        If Not AppPath.EndsWith("\") Then AppPath = AppPath & "\"
     End Function
     ''' <summary>
     ''' This routine will create a directory or set of directories in the
