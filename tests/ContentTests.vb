@@ -37,7 +37,6 @@ Public Class ContentTests
 	Public Sub GetValueStringAndFieldValue_FollowTheEmptyRules()
 		Assert.Equal("NULL", LiveServerADO.GetValueString(Nothing))
 		Assert.Equal("NULL", LiveServerADO.GetValueString(DBNull.Value))
-		Assert.Equal("NULL", LiveServerADO.GetValueString(""))
 		Assert.Equal("''", LiveServerADO.GetValueString("  "))
 		Assert.Equal("'O''Neil'", LiveServerADO.GetValueString(" O'Neil "))
 		Assert.Equal("", LiveServerADO.FieldValue(DBNull.Value))

@@ -34,17 +34,17 @@ Public Class DatabaseTests
 
 	<Fact>
 	Public Sub UpdateTable_InsertsThenUpdatesTheSameKey()
-		Dim objRow As DataRow
+		Dim objRows As DataRowCollection
 		Dim objFirst As Content = NewContent("UPD", "TestItem", "Code", "A1", "Code", "A1", "Name", "first")
 		Assert.True(objDB.UpdateTable(objFirst))
 		Assert.True(objDB.ExecuteQuery("UPDATE TestItem SET LastUpdated = '20000101000000' WHERE SupplierID = 'UPD'"))
 
 		Assert.True(objDB.UpdateTable(NewContent("UPD", "TestItem", "Code", "A1", "Code", "A1", "Name", "second")))
-		Assert.Equal(1, Rows("SELECT GUID FROM TestItem WHERE SupplierID = 'UPD'").Count)
-		objRow = Rows("SELECT GUID, LastUpdated, Name FROM TestItem WHERE SupplierID = 'UPD'")(0)
-		Assert.Equal("second", objRow("Name"))
-		Assert.Equal(objFirst("GUID").FieldValue, objRow("GUID"))
-		Assert.NotEqual("20000101000000", objRow("LastUpdated"))
+		objRows = Rows("SELECT GUID, LastUpdated, Name FROM TestItem WHERE SupplierID = 'UPD'")
+		Assert.Equal(1, objRows.Count)
+		Assert.Equal("second", objRows(0)("Name"))
+		Assert.Equal(objFirst("GUID").FieldValue, objRows(0)("GUID"))
+		Assert.NotEqual("20000101000000", objRows(0)("LastUpdated"))
 	End Sub
 
 	<Fact>
@@ -180,14 +180,16 @@ Public Class DatabaseTests
 
 	<Fact>
 	Public Sub Transactions_RollBackOrCommitAndErrorsEmptyWhenRead()
+		Dim objRows As DataRowCollection
 		objDB.StartTransaction()
 		Assert.True(objDB.ExecuteQuery("INSERT INTO TestItem (GUID, SupplierID) VALUES ('t1', 'TRX')"))
 		objDB.RollbackTransaction()
 		objDB.StartTransaction()
 		Assert.True(objDB.ExecuteQuery("INSERT INTO TestItem (GUID, SupplierID) VALUES ('t2', 'TRX')"))
 		objDB.CommitTransaction()
-		Assert.Equal("t2", Rows("SELECT GUID FROM TestItem WHERE SupplierID = 'TRX'")(0)("GUID"))
-		Assert.Equal(1, Rows("SELECT GUID FROM TestItem WHERE SupplierID = 'TRX'").Count)
+		objRows = Rows("SELECT GUID FROM TestItem WHERE SupplierID = 'TRX'")
+		Assert.Equal(1, objRows.Count)
+		Assert.Equal("t2", objRows(0)("GUID"))
 
 		Assert.False(objDB.ExecuteQuery("INSERT INTO NoSuchTable VALUES (1)"))
 		Assert.False(objDB.CreateDataSet("SELECT * FROM NoSuchTable", New DataSet()))
