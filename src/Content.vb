@@ -181,8 +181,7 @@ Public Class Content
 					' relation.
 					colFields.Add(objRelation.FieldToFill.ToUpper, objRecord)
 				Else
-					' An existing value is replaced by the parent value, even when that value is
-					' Nothing.
+					' An existing value is replaced by the parent value.
 					Fields(objRelation.FieldToFill).FieldValue = s_rel_str
 				End If
 			End If
@@ -199,7 +198,7 @@ Public Class Content
 
 	''' <summary>
 	''' Reads ForeignField from the parent row matching ForeignKey and SupplierID. Zero or several
-	''' rows raise vbObjectError + 522. A database failure is logged and returns Nothing.
+	''' rows raise vbObjectError + 522. A database failure is logged and raises it too.
 	''' </summary>
 	Private Shared Function GetRelationValue(ByVal objRelation As TableRelation, ByVal strKeyValue As String, ByVal strSupplierID As String) As String
 		Dim strSQL As String
@@ -225,6 +224,7 @@ Public Class Content
 		Else
 			'Database errors occurred while attempting to build content object.
 			modLogging.LogEntry("Database errors occurred: " & objDBLayer.ADOUserErrors & " ADO - " & objDBLayer.ADOErrors, LogLevel.LowLevelLog)
+			Err.Raise(vbObjectError + 522, "GetRelationValue", "Parent Record could not be read")
 		End If
 
 		Return strReturnValue

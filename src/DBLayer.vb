@@ -347,8 +347,9 @@ ErrProc:
         tblSuppliers = rsSupplier.Tables(0)
         ' An empty UserConnection means users are checked against the local LiveServer database.
         If FieldValue(tblSuppliers.Rows(0)("UserConnection")) = "" Then
-            ' Use local connection
-            objUserVal.ConnectionString = "Provider=SQLOLEDB.1; " & "Initial Catalog=LiveServer; Data Source=localhost; " & "user id=sa; password=YOUR_PASSWORD"
+            ' Use local connection: this library's own database settings.
+            objUserVal.ConnectionString = "Initial Catalog=" & CatalogName & "; Data Source=" & DataSource & "; " & _
+                IIf(UserName <> "", "user id=" & UserName & "; ", "") & IIf(Password <> "", "password=" & Password, "")
         Else
             objUserVal.ConnectionString = FieldValue(tblSuppliers.Rows(0)("UserConnection"))
         End If
@@ -476,7 +477,7 @@ ErrProc:
                     "Values (" & GetValueString(strSupplier) & "," & _
                     GetValueString(strUser) & "," & _
                     GetValueString(strInstallID) & "," & _
-                    GetValueString(Now()) & ")"
+                    GetValueString(Now().ToString("s")) & ")"
                 ' The new lock records the current time and is written to both the file log and
                 ' DataLog with entry type "Lock".
                 If Not ExecuteQuery(strSQL) Then

@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 ''' <summary>
 ''' Keeps one connection, opened on first use, and at most one open transaction. Queries run by
-''' ExecuteQuery join that transaction while it is open.
+''' ExecuteQuery and CreateDataSet join that transaction while it is open.
 ''' </summary>
 Public Class LiveServerADO
 	Inherits ADOBase
@@ -83,6 +83,7 @@ Public Class LiveServerADO
 
 		Try
 			objDataAdapter = New SqlClient.SqlDataAdapter(strSQL, objConnection)
+			objDataAdapter.SelectCommand.Transaction = objTransaction
 			objDataAdapter.Fill(objDataSet)
 		Catch SqlEx As SqlClient.SqlException
 			If SuppressLog = False Then
@@ -165,8 +166,13 @@ Public Class LiveServerADO
 			Exit Function
 		End Try
 		' The connection is opened outside the Try, so a failure here reaches the caller as an
-		' exception rather than a False result.
-		objConnection.Open()
+		' exception rather than a False result, and the next call makes a new connection.
+		Try
+			objConnection.Open()
+		Catch
+			objConnection = Nothing
+			Throw
+		End Try
 		CreateConnection = True
 	End Function
 
@@ -208,11 +214,11 @@ Public Class LiveServerADO
 	End Function
 
 	''' <summary>
-	''' Expects the 14-character form from LiveDtoS. The text is rearranged month first before CType
-	''' parses it with the current culture.
+	''' Expects the 14-character form from LiveDtoS. The text is rearranged month first and parsed
+	''' with the invariant culture, whatever the current one.
 	''' </summary>
 	Public Shared Function LiveStoD(ByVal strDate As String) As DateTime
-		LiveStoD = CType(Mid(strDate, 5, 2) & "/" & Mid(strDate, 7, 2) & "/" & Left(strDate, 4) & " " & Mid(strDate, 9, 2) & ":" & Mid(strDate, 11, 2) & ":" & Mid(strDate, 13, 2), DateTime)
+		LiveStoD = DateTime.Parse(Mid(strDate, 5, 2) & "/" & Mid(strDate, 7, 2) & "/" & Left(strDate, 4) & " " & Mid(strDate, 9, 2) & ":" & Mid(strDate, 11, 2) & ":" & Mid(strDate, 13, 2), Globalization.CultureInfo.InvariantCulture)
 	End Function
 
 	''' <summary>

@@ -22,8 +22,8 @@ Module modCommon
     ''' <remarks></remarks>
     Public Sub CreateFolders(ByVal strPath As String)
         ' Creates any missing parent folders and does nothing if the folder exists. A relative
-        ' path resolves against the process working directory.
-        IO.Directory.CreateDirectory(strPath)
+        ' path resolves against the application directory.
+        IO.Directory.CreateDirectory(IO.Path.Combine(AppPath(), strPath))
     End Sub
     ''' <summary>
     ''' This routine returns the application name of LiveServer
@@ -60,12 +60,11 @@ Module modCommon
     ''' <param name="dblSeconds">Number of seconds</param>
     ''' <remarks></remarks>
     Public Sub Wait(ByVal dblSeconds As Double)
-        Dim dblUntil As Double
+        Dim datUntil As Date
 
-        ' Polls Timer, the seconds since midnight, until dblSeconds have passed, keeping the
-        ' thread busy meanwhile.
-        dblUntil = Timer() + dblSeconds
-        Do While dblUntil > Timer()
+        ' Polls the clock until dblSeconds have passed, keeping the thread busy meanwhile.
+        datUntil = Date.UtcNow.AddSeconds(dblSeconds)
+        Do While datUntil > Date.UtcNow
             ' Loop
         Loop
     End Sub

@@ -48,6 +48,10 @@ Public Class ContentTests
 		Dim datValue As New DateTime(2026, 3, 4, 17, 5, 9)
 		Assert.Equal("20260304170509", LiveServerADO.LiveDtoS(datValue))
 		Assert.Equal(datValue, LiveServerADO.LiveStoD("20260304170509"))
+		' A culture that writes the day first reads the text the same way.
+		Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+		Assert.Equal(datValue, LiveServerADO.LiveStoD("20260304170509"))
+		Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
 	End Sub
 
 End Class

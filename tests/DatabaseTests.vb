@@ -112,6 +112,9 @@ Public Class DatabaseTests
 		Assert.True(objDB.CheckForUser("ann", "pw", "OPEN"))
 		Assert.False(objDB.CheckForUser("ann", "wrong", "OPEN"))
 		Assert.False(objDB.CheckForUser("ann", "pw", "NOSUPPLIER"))
+		' The local user check follows the library's own settings, here a server that isn't there.
+		objDB.DataSource = "localhost,1;Connect Timeout=1"
+		Assert.False(objDB.CheckForUser("ann", "pw", "OPEN"))
 	End Sub
 
 	<Fact>
@@ -181,8 +184,13 @@ Public Class DatabaseTests
 	<Fact>
 	Public Sub Transactions_RollBackOrCommitAndErrorsEmptyWhenRead()
 		Dim objRows As DataRowCollection
+		' A failed first connection is made anew on the next call.
+		objDB.DataSource = "localhost,1;Connect Timeout=1"
+		Assert.ThrowsAny(Of SqlClient.SqlException)(Function() objDB.ExecuteQuery("SELECT 1"))
+		objDB.DataSource = "localhost"
 		objDB.StartTransaction()
 		Assert.True(objDB.ExecuteQuery("INSERT INTO TestItem (GUID, SupplierID) VALUES ('t1', 'TRX')"))
+		Assert.Equal(1, Rows("SELECT GUID FROM TestItem WHERE SupplierID = 'TRX'").Count)
 		objDB.RollbackTransaction()
 		objDB.StartTransaction()
 		Assert.True(objDB.ExecuteQuery("INSERT INTO TestItem (GUID, SupplierID) VALUES ('t2', 'TRX')"))
@@ -215,6 +223,9 @@ Public Class DatabaseTests
 		Assert.Equal("SKU-9", objContent("SKU").FieldValue)
 		Assert.Contains("does not exist", Assert.ThrowsAny(Of Exception)(Function() New Content().CreateContentObject("REL", "PRODUCTANNEX", "ProdGUID", "P-NONE", _
 			New Object() {"ProdGUID"}, New Object() {"P-NONE"}, New Object() {True}, objRelation)).Message)
+		objRelation.ForeignTable = "NoSuchTable"
+		Assert.ThrowsAny(Of Exception)(Function() New Content().CreateContentObject("REL", "PRODUCTANNEX", "ProdGUID", "P-REL", _
+			New Object() {"ProdGUID"}, New Object() {"P-REL"}, New Object() {True}, objRelation))
 	End Sub
 
 End Class
