@@ -49,9 +49,10 @@ Public Class ContentTests
 		Assert.Equal("20260304170509", LiveServerADO.LiveDtoS(datValue))
 		Assert.Equal(datValue, LiveServerADO.LiveStoD("20260304170509"))
 		' A culture that writes the day first reads the text the same way.
+		Dim objCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 		Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
 		Assert.Equal(datValue, LiveServerADO.LiveStoD("20260304170509"))
-		Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+		Threading.Thread.CurrentThread.CurrentCulture = objCulture
 	End Sub
 
 End Class

@@ -185,9 +185,10 @@ Public Class DatabaseTests
 	Public Sub Transactions_RollBackOrCommitAndErrorsEmptyWhenRead()
 		Dim objRows As DataRowCollection
 		' A failed first connection is made anew on the next call.
+		Dim strSource As String = objDB.DataSource
 		objDB.DataSource = "localhost,1;Connect Timeout=1"
 		Assert.ThrowsAny(Of SqlClient.SqlException)(Function() objDB.ExecuteQuery("SELECT 1"))
-		objDB.DataSource = "localhost"
+		objDB.DataSource = strSource
 		objDB.StartTransaction()
 		Assert.True(objDB.ExecuteQuery("INSERT INTO TestItem (GUID, SupplierID) VALUES ('t1', 'TRX')"))
 		Assert.Equal(1, Rows("SELECT GUID FROM TestItem WHERE SupplierID = 'TRX'").Count)
