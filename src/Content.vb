@@ -101,7 +101,7 @@ Public Class Content
 
 		Dim i As Integer
 		Dim objRecord As ContentRecord
-		Dim s_rel_str As String
+		Dim strRelationValue As String
 
 		If strTableName Is Nothing Or strFieldNames Is Nothing Or strFieldValues Is Nothing Or strIsStrings Is Nothing Then
 			Return False
@@ -170,19 +170,19 @@ Public Class Content
 			If objRelation.Table <> "" Then
 				' The relation's Key field must be among the fields. Otherwise Fields returns
 				' Nothing, and reading FieldValue throws.
-				s_rel_str = GetRelationValue(objRelation, Fields(objRelation.Key.ToUpper).FieldValue, strSupplierNum)
+				strRelationValue = GetRelationValue(objRelation, Fields(objRelation.Key.ToUpper).FieldValue, strSupplierNum)
 
 				If Fields(objRelation.FieldToFill) Is Nothing Then
 					objRecord = New ContentRecord
 					objRecord.FieldName = objRelation.FieldToFill
-					objRecord.FieldValue = s_rel_str
+					objRecord.FieldValue = strRelationValue
 					objRecord.IsStringField = True
 					' The map key is upper-cased, while FieldName keeps the case given in the
 					' relation.
 					colFields.Add(objRelation.FieldToFill.ToUpper, objRecord)
 				Else
 					' An existing value is replaced by the parent value.
-					Fields(objRelation.FieldToFill).FieldValue = s_rel_str
+					Fields(objRelation.FieldToFill).FieldValue = strRelationValue
 				End If
 			End If
 		End If
