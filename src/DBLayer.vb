@@ -15,7 +15,7 @@ Public Class DBLayer
     ''' strADOUserErrors instead of throwing.
     ''' </summary>
     Public Function UpdateTable(ByVal objContent As Content) As Boolean
-        Dim gblnUpdate As Boolean
+        Dim boolUpdate As Boolean
         Dim i As Integer
         Dim newOID As Integer
         Dim recCount As Integer
@@ -59,10 +59,10 @@ Public Class DBLayer
         End If
         ' To determine if we should do an update or do an
         ' insert we will see if this record already exists.
-        gblnUpdate = (recCount = 1)
+        boolUpdate = (recCount = 1)
         '1) Loop thru the fieldvalues passing each out to be validated.
         '   A) If the Object is an update we do no include the key value(s).
-        If gblnUpdate Then
+        If boolUpdate Then
             ' LastUpdated is always set on update and comes first in the SET list. GUID,
             ' CUSTADDR.CUSTOMER_ID, PRODUCTANNEX.SKU and PRODUCT's OID, ID and SERVER_OID are
             ' never changed by an update.
@@ -184,7 +184,7 @@ Public Class DBLayer
             strValues = Left(strValues, Len(strValues) - 1)
         End If
         ' Now we need to complete the query.
-        If gblnUpdate Then
+        If boolUpdate Then
             If String.Compare(strTable, "PRODUCTANNEX", True) = 0 Then
                 strSQL = "UPDATE " & QuoteName(strTable) & " SET " & strFields & _
                             " WHERE ProdGUID = " & GetValueString(objContent("ProdGUID").FieldValue)
