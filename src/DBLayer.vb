@@ -20,7 +20,7 @@ Public Class DBLayer
         Dim newOID As Integer
         Dim recCount As Integer
         Dim objRecord As ContentRecord
-        Dim lngErrNumb As String
+        Dim strErrDescription As String
         Dim sbFields As New System.Text.StringBuilder()
         Dim arrKeyFields() As String, arrKeys() As String
         ' Parameters that are passed to the function
@@ -225,9 +225,9 @@ Public Class DBLayer
 
 ' Reached only through On Error, because every normal path returns before this label.
 ErrProc:
-        lngErrNumb = Err.Description
-        strADOUserErrors = strADOUserErrors & lngErrNumb & ". "
-        strADOErrors = strADOErrors & "Update Table - " & lngErrNumb
+        strErrDescription = Err.Description
+        strADOUserErrors = strADOUserErrors & strErrDescription & ". "
+        strADOErrors = strADOErrors & "Update Table - " & strErrDescription
         Return False
 
     End Function
@@ -549,10 +549,10 @@ ErrProc:
 ' Any runtime error above ends here with False, and the description is appended to both error
 ' strings.
 ErrProc:
-        Dim lngErrNumb As String
-        lngErrNumb = Err.Description
-        strADOUserErrors = strADOUserErrors & lngErrNumb & ". "
-        strADOErrors = strADOErrors & "LockTable - " & lngErrNumb
+        Dim strErrDescription As String
+        strErrDescription = Err.Description
+        strADOUserErrors = strADOUserErrors & strErrDescription & ". "
+        strADOErrors = strADOErrors & "LockTable - " & strErrDescription
 
 
         Return False
