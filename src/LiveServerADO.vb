@@ -243,7 +243,6 @@ Public Class LiveServerADO
 		End If
 
 		' A new DataSet keeps the read-back from landing in the table filled by the first lookup.
-		objProductOID = Nothing
 		objProductOID = New DataSet
 		strSQL = "INSERT INTO ProductOIDs (ProductGUID) VALUES (" & GetValueString(strGUID) & ")"
 		If ExecuteQuery(strSQL) Then
