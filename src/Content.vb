@@ -170,7 +170,7 @@ Public Class Content
 			If objRelation.Table <> "" Then
 				' The relation's Key field must be among the fields. Otherwise Fields returns
 				' Nothing, and reading FieldValue throws.
-				strRelationValue = GetRelationValue(objRelation, Fields(objRelation.Key.ToUpper).FieldValue, strSupplierNum)
+				strRelationValue = GetRelationValue(objRelation, Fields(objRelation.Key).FieldValue, strSupplierNum)
 
 				If Fields(objRelation.FieldToFill) Is Nothing Then
 					objRecord = New ContentRecord

@@ -78,7 +78,7 @@ Public Class DBLayer
                     ' Skip this one.
                 Else
                     ' We do not update the Product OID or ID fields if the table is PRODUCT.
-                    If (String.Compare(strTable.ToUpper(), "PRODUCT", True) = 0) And _
+                    If (String.Compare(strTable, "PRODUCT", True) = 0) And _
                             ((String.Compare(objRecord.FieldName, "OID", True) = 0) Or _
                             (String.Compare(objRecord.FieldName, "ID", True) = 0) Or _
                             (String.Compare(objRecord.FieldName, "SERVER_OID", True) = 0)) Then
